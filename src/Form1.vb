@@ -73,6 +73,12 @@ Public Class Form1
 
     End Sub
 
+    ' The camera that mainLoop reads, and the render thread that Form1_Load starts.
+    Private Sub iniziatutto()
+        cameraC = New trackBallXCam
+        mainThread = New Thread(AddressOf mainLoop)
+    End Sub
+
     Public Sub creaGrafica()
 
         ' Render-target textures have to live in Pool.Default, and size and format must match
