@@ -156,7 +156,9 @@ Public Class Mesh
         For a As Integer = 0 To ind.Length - 1
             adiacenza(a) = -1
             For b As Integer = 0 To ind.Length - 1
-                If a \ 3 <> b \ 3 AndAlso vicini(capo(a, 0), capo(b, 1)) AndAlso vicini(capo(a, 1), capo(b, 0)) Then adiacenza(a) = b \ 3
+                If a \ 3 = b \ 3 Then Continue For
+                If vicini(capo(a, 0), capo(b, 1)) AndAlso vicini(capo(a, 1), capo(b, 0)) OrElse
+                    vicini(capo(a, 0), capo(b, 0)) AndAlso vicini(capo(a, 1), capo(b, 1)) Then adiacenza(a) = b \ 3
             Next
         Next
     End Sub
