@@ -168,7 +168,8 @@ Public Class Form1
             effetto.Begin(FX.DoNotSaveState Or FX.DoNotSaveShaderState)
             effetto.Pass(1)
 
-            renderTS.BeginScene(upTexture.GetSurfaceLevel(0), myView)
+            Dim superficie As Surface = upTexture.GetSurfaceLevel(0)
+            renderTS.BeginScene(superficie, myView)
 
             ' Red only shows in the refraction map where no temple pixel was drawn.
             device.Clear(ClearFlags.ZBuffer Or ClearFlags.Target, Color.Red, 1.0, 0)
@@ -202,6 +203,7 @@ Public Class Form1
 
             ' The offscreen scene has to end here, before pass 0 samples upTexture as refraMap.
             renderTS.EndScene(Filter.Linear)
+            superficie.Dispose()
 
             muoviObj(1, 1, 1, 0, 0, 0, 0, 0, 0)
 

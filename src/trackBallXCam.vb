@@ -60,13 +60,13 @@ Public Class trackBallXCam
 
         If statoM.GetMouseButtons(1) Or statoT.Item(Key.S) Then
             If statoM.Y > 0 Then
-                ' Zoom doubles or halves each frame the mouse moves, capped at 65536 with no lower
-                ' bound.
+                ' Zoom doubles or halves each frame the mouse moves, between 1 and 65536.
                 scala *= 2
                 If scala > 65536 Then scala = 65536
             End If
             If statoM.Y < 0 Then
                 scala /= 2
+                If scala < 1 Then scala = 1
             End If
         End If
 

@@ -103,6 +103,11 @@ Public Class Prove
             c.getMove()
         Next
         Assert.Equal(65536, c.getScala())
+        For i As Integer = 1 To 400
+            mouse(f, "Move", MouseButtons.Right, 0, -i)
+            c.getMove()
+        Next
+        Assert.Equal(1, c.getScala())
     End Sub
 
     <Fact()> Public Sub altezzaAcqua()

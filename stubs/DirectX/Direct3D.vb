@@ -146,6 +146,8 @@ Public Class BaseTexture
 End Class
 
 Public Class Surface
+    Public Sub Dispose()
+    End Sub
 End Class
 
 Public Class Texture
