@@ -91,12 +91,12 @@ Public Class bumpConverter
     ''' </summary>
     Private Shared Function ComputeTangentVector(ByVal vertexA As bumpVertex, ByVal vertexB As bumpVertex, ByVal vertexC As bumpVertex) As Vector3
         ' fetc some intermedite values from the normal/coord/tex arrays.
-        Dim vC_VA_coord As Vector3 = Vector3.Subtract(vertexB.position, vertexA.position)
-        Dim vC_VA_coord2 As Vector3 = Vector3.Subtract(vertexC.position, vertexA.position)
-        Dim curvce As Vector3 = vertexA.normal
+        Dim spigolo1 As Vector3 = Vector3.Subtract(vertexB.position, vertexA.position)
+        Dim spigolo2 As Vector3 = Vector3.Subtract(vertexC.position, vertexA.position)
+        Dim normale As Vector3 = vertexA.normal
         ' Removes the normal component: with normal (0,1,0), edge (1,2,0) becomes (1,0,0).
-        Dim cosNull As Vector3 = Vector3.Subtract(vC_VA_coord, Vector3.Multiply(curvce, Vector3.Dot(curvce, vC_VA_coord)))
-        Dim tangenteN2 As Vector3 = Vector3.Subtract(vC_VA_coord2, Vector3.Multiply(curvce, Vector3.Dot(curvce, vC_VA_coord2)))
+        Dim tangenteN1 As Vector3 = Vector3.Subtract(spigolo1, Vector3.Multiply(normale, Vector3.Dot(normale, spigolo1)))
+        Dim tangenteN2 As Vector3 = Vector3.Subtract(spigolo2, Vector3.Multiply(normale, Vector3.Dot(normale, spigolo2)))
 
         Dim U1, U2 As Single
         Dim V1, V2 As Single
@@ -114,7 +114,7 @@ Public Class bumpConverter
 
 
         ' compute the tangent vector. 
-        Dim tangentVector As Vector3 = Vector3.Subtract(Vector3.Multiply(cosNull, U2), Vector3.Multiply(tangenteN2, U1))
+        Dim tangentVector As Vector3 = Vector3.Subtract(Vector3.Multiply(tangenteN1, U2), Vector3.Multiply(tangenteN2, U1))
         ' Unit length gives every triangle equal weight in the per-vertex sum.
         tangentVector.Normalize()
 
