@@ -146,7 +146,7 @@ Public Class Form1
         Dim move As Vector3
 
         'rolling TEX per la BLEND NOISE
-        Dim ast As Single
+        Dim scorrimento As Single
 
         While True
 
@@ -155,8 +155,8 @@ Public Class Form1
 
             ' Rises by 0.01 per frame and wraps after 99, so the time value fed to the shader
             ' cycles about every 9900 frames.
-            ast += 0.01
-            If ast > 99 Then ast = 0
+            scorrimento += 0.01
+            If scorrimento > 99 Then scorrimento = 0
 
 
             ' The aspect ratio of 1.0 matches the square target, and the same projection is reused
@@ -182,8 +182,8 @@ Public Class Form1
             effetto.SetValue(worldview, device.Transform.World)
             effetto.SetValue(lightDir, vec0)
 
-            Dim angleTocca As Matrix = Matrix.Multiply(device.Transform.View, device.Transform.Projection)
-            effetto.SetValue(trasformed, angleTocca)
+            Dim trasformazione As Matrix = Matrix.Multiply(device.Transform.View, device.Transform.Projection)
+            effetto.SetValue(trasformed, trasformazione)
 
             ' Must match the cloned mesh layout from ComputeTangentsAndBinormals.
             device.VertexDeclaration = bumpVD
@@ -217,19 +217,19 @@ Public Class Form1
 
             device.VertexDeclaration = standardVD
 
-            angleTocca = Matrix.Multiply(device.Transform.View, device.Transform.Projection)
+            trasformazione = Matrix.Multiply(device.Transform.View, device.Transform.Projection)
 
             ' Only the plane receives waterHI, so the height keys move the water and not the
             ' temple.
             muoviObj(1, 1, 1, 0, 0, 0, 0, waterHI, 0)
             ' Pass 0 takes one combined world-view-projection matrix for the plane.
-            angleTocca = Matrix.Multiply(device.Transform.World, angleTocca)
-            effetto.SetValue(trasformed, angleTocca)
+            trasformazione = Matrix.Multiply(device.Transform.World, trasformazione)
+            effetto.SetValue(trasformed, trasformazione)
 
             effetto.SetValue(refraMap, upTexture)
             effetto.SetValue(bumpMap, rockBump)
 
-            effetto.SetValue(tempo, CSng(ast))
+            effetto.SetValue(tempo, scorrimento)
             effetto.SetValue(valoriW, valoriAcqua)
 
             ' No culling, so the plane is visible from above and below.
@@ -249,8 +249,8 @@ Public Class Form1
             effetto.SetValue(worldview, device.Transform.World)
             effetto.SetValue(lightDir, vec0)
 
-            angleTocca = Matrix.Multiply(device.Transform.View, device.Transform.Projection)
-            effetto.SetValue(trasformed, angleTocca)
+            trasformazione = Matrix.Multiply(device.Transform.View, device.Transform.Projection)
+            effetto.SetValue(trasformed, trasformazione)
 
 
             device.VertexDeclaration = bumpVD
