@@ -33,9 +33,9 @@ Public Class bumpConverter
         oggetto.ComputeNormals(adjacencia)
 
 
-        Dim bumpData As bumpVertex() = Nothing
-        Dim tangentVector As Vector3() = Nothing
-        Dim binormalVector As Vector3() = Nothing
+        Dim bumpData As bumpVertex()
+        Dim tangentVector As Vector3()
+        Dim binormalVector As Vector3()
 
         Dim verticiN As Integer = oggetto.NumberVertices
         Dim triangoliN As Integer = oggetto.NumberFaces * 3

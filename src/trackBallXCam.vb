@@ -24,7 +24,7 @@ Public Class trackBallXCam
         ' Angles are whole degrees, so CInt truncates any fraction on a round trip through valori.
         angoloX = CInt(valori(0))
         angoloY = CInt(valori(1))
-        scala = CSng(valori(2))
+        scala = valori(2)
 
     End Sub
 
@@ -33,7 +33,7 @@ Public Class trackBallXCam
 
         valori(0) = angoloX
         valori(1) = angoloY
-        valori(2) = CSng(scala)
+        valori(2) = scala
 
     End Sub
 
@@ -87,8 +87,7 @@ Public Class trackBallXCam
     End Function
 
     Public Function getAngoli() As Vector3
-        Dim v As New Vector3(CSng(angoloY), CSng(angoloX), 0)
-        Return v
+        Return New Vector3(angoloY, angoloX, 0)
     End Function
 
 End Class
