@@ -176,9 +176,10 @@ Public Class Mesh
                 somma(ind(f + k)) += n
             Next
         Next
+        Dim o As Integer = offsetDi(DeclarationUsage.Normal, 0)
         For i As Integer = 0 To somma.Length - 1
             somma(i).Normalize()
-            Buffer.BlockCopy(New Single() {somma(i).X, somma(i).Y, somma(i).Z}, 0, VertexBuffer.dati, i * passo + offsetDi(DeclarationUsage.Normal, 0), 12)
+            Buffer.BlockCopy(New Single() {somma(i).X, somma(i).Y, somma(i).Z}, 0, VertexBuffer.dati, i * passo + o, 12)
         Next
     End Sub
 
